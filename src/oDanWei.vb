@@ -286,7 +286,7 @@ Public Class oDanWei
             mySqlCommand.Connection = pCdb
 
             mySqlCommand.CommandType = CommandType.StoredProcedure
-            mySqlCommand.CommandText = "gjoDanWeiAdd"
+            mySqlCommand.CommandText = "gjoDanWeiGetInfor"
 
             mySqlCommand.Parameters.Add(New SqlParameter("@strDanWeiID", SqlDbType.VarChar, 15))
             mySqlCommand.Parameters("@strDanWeiID").Value = sStrDanWeiID
@@ -368,7 +368,7 @@ Public Class oDanWei
             mySqlCommand.Connection = pCdb
 
             mySqlCommand.CommandType = CommandType.StoredProcedure
-            mySqlCommand.CommandText = "gjoDanWeiAdd"
+            mySqlCommand.CommandText = "gjoDanWeiGetMy"
 
             ' The user ID is cut to 15 characters, the same width used for unit IDs.
             mySqlCommand.Parameters.Add(New SqlParameter("@strUserID", SqlDbType.VarChar, 15))

@@ -74,7 +74,7 @@ Public Class oGongWen
             pCmd = New SqlCommand
             pCmd.Connection = pCdb
             pCmd.CommandType = CommandType.StoredProcedure
-            pCmd.CommandText = "gjoZhuCe"
+            pCmd.CommandText = "ggoGongWenEdit"
 
             pCmd.Parameters.Add(New SqlParameter("@strUserID", SqlDbType.NVarChar, 13))
             pCmd.Parameters("@strUserID").Value = pStrUserName
@@ -152,7 +152,7 @@ Public Class oGongWen
                 ' The unit subquery must yield one value. An unknown user name gives NULL and an
                 ' empty list, while several matching users make SQL Server raise an error that
                 ' ends in the catch block.
-                pStrSql = "select a.编号,a.标题,a.内容,a.是否可转发,b.名称 as 发文单位 from dtGgGongWen a,dtGjDanWei b where a.发文单位=b.编号 and b.编号=(select 单位编号 from dtGjUser where 用户名=@strUserName)"
+                pStrSql = "select a.编号,a.标题,a.内容,a.是否可转发,b.名称 as 发文单位 from dtGjGongWen a,dtGjDanWei b where a.发文单位=b.编号 and b.编号=(select 单位编号 from dtGjUser where 用户名=@strUserName)"
             End If
 
             dtUser = New SqlDataAdapter(pStrSql, pCdb)

@@ -16,10 +16,15 @@ Public Class sDoData
     Public Sub getSql(ByVal intFlag As Integer)
         Select Case intFlag
             Case 1
+                pStrSql = "select * from dtGjDanWei"
             Case 2
+                pStrSql = "select * from dtGjUser"
             Case 3
+                pStrSql = "select * from dtGjGongWen"
             Case 4
+                pStrSql = "select * from dtGjUser where 审核='未审核'"
             Case 5
+                pStrSql = "select * from dtGjGongWen where 是否可转发='是'"
         End Select
     End Sub
     Public Sub sGetCount()
