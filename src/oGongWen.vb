@@ -61,8 +61,8 @@ Public Class oGongWen
     End Sub
     ''' <summary>
     ''' Sends the document ID with the title, content, forward flag and attachment, plus
-    ''' pStrUserName. The same 60/2000/2/20 character limits as the add apply, and the same success
-    ''' and failure boxes follow.
+    ''' pStrUserName. The same 60/2000/2/20 character limits as the add apply, and success and
+    ''' failure boxes of its own follow.
     ''' </summary>
     Public Sub oSubGongWenEdit(ByVal intID As Integer, ByVal sStrBiaoTi As String, ByVal sStrNeiRong As String, ByVal sStrZhuanFa As String, ByVal sStrFuJian As String)
         Try
@@ -93,11 +93,11 @@ Public Class oGongWen
             pCmd.Parameters.Clear()
             pCmd.Dispose()
             pCdb.Close()
-            MsgBox("公文添加成功！", MsgBoxStyle.OKOnly, "操作成功")
+            MsgBox("公文修改成功！", MsgBoxStyle.OKOnly, "操作成功")
         Catch objE As Exception
             MsgBox(objE.ToString)
             If pCdb.State <> ConnectionState.Closed Then pCdb.Close()
-            MsgBox("公文添加不成功！", MsgBoxStyle.OKOnly, "操作失败")
+            MsgBox("公文修改不成功！", MsgBoxStyle.OKOnly, "操作失败")
         End Try
     End Sub
     ''' <summary>
