@@ -83,9 +83,8 @@ Public Class oDanWei
             mySqlCommand.Dispose()
             pCdb.Close()
 
-            ' Style 0 is an OK-only box. It is shown only after the command finished and the
-            ' connection was closed.
-            MsgBox("单位添加成功！", 0, "操作成功")
+            ' The box is shown only after the command finished and the connection was closed.
+            MsgBox("单位添加成功！", MsgBoxStyle.OKOnly, "操作成功")
 
         Catch myExcp As Exception
 
@@ -93,11 +92,11 @@ Public Class oDanWei
             ' failure box.
             MsgBox(myExcp.ToString)
 
-            ' State 0 is ConnectionState.Closed, so Close is called only when the connection is
-            ' still open, for example when Open succeeded but the command failed.
-            If pCdb.State <> 0 Then pCdb.Close()
+            ' Close is called only when the connection is still open, for example when Open
+            ' succeeded but the command failed.
+            If pCdb.State <> ConnectionState.Closed Then pCdb.Close()
 
-            MsgBox("单位添加不成功！", 0, "操作失败")
+            MsgBox("单位添加不成功！", MsgBoxStyle.OKOnly, "操作失败")
 
         End Try
     End Sub
@@ -157,15 +156,15 @@ Public Class oDanWei
             mySqlCommand.Dispose()
             pCdb.Close()
 
-            MsgBox("单位修改成功！", 0, "操作成功")
+            MsgBox("单位修改成功！", MsgBoxStyle.OKOnly, "操作成功")
 
         Catch myExcp As Exception
 
             MsgBox(myExcp.ToString)
 
-            If pCdb.State <> 0 Then pCdb.Close()
+            If pCdb.State <> ConnectionState.Closed Then pCdb.Close()
 
-            MsgBox("单位修改不成功！", 0, "操作失败")
+            MsgBox("单位修改不成功！", MsgBoxStyle.OKOnly, "操作失败")
 
         End Try
     End Sub
@@ -197,15 +196,15 @@ Public Class oDanWei
             mySqlCommand.Dispose()
             pCdb.Close()
 
-            MsgBox("单位删除成功！", 0, "操作成功")
+            MsgBox("单位删除成功！", MsgBoxStyle.OKOnly, "操作成功")
 
         Catch myExcp As Exception
 
             MsgBox(myExcp.ToString)
 
-            If pCdb.State <> 0 Then pCdb.Close()
+            If pCdb.State <> ConnectionState.Closed Then pCdb.Close()
 
-            MsgBox("单位删除不成功！", 0, "操作失败")
+            MsgBox("单位删除不成功！", MsgBoxStyle.OKOnly, "操作失败")
 
         End Try
     End Sub
@@ -260,7 +259,7 @@ Public Class oDanWei
 
             MsgBox(myExcp.ToString)
 
-            If pCdb.State <> 0 Then pCdb.Close()
+            If pCdb.State <> ConnectionState.Closed Then pCdb.Close()
 
         End Try
 
@@ -344,7 +343,7 @@ Public Class oDanWei
 
             MsgBox(myExcp.ToString)
 
-            If pCdb.State <> 0 Then pCdb.Close()
+            If pCdb.State <> ConnectionState.Closed Then pCdb.Close()
 
         End Try
     End Sub
@@ -423,11 +422,11 @@ Public Class oDanWei
 
             MsgBox(myExcp.ToString)
 
-            If pCdb.State <> 0 Then pCdb.Close()
+            If pCdb.State <> ConnectionState.Closed Then pCdb.Close()
 
             ' This failure box appears after the exception text, matching the add, edit and delete
             ' methods.
-            MsgBox("单位信息获取不成功！", 0, "操作失败")
+            MsgBox("单位信息获取不成功！", MsgBoxStyle.OKOnly, "操作失败")
 
         End Try
     End Sub
