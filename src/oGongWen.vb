@@ -137,8 +137,8 @@ Public Class oGongWen
     Public Function oFunGetGongWenLst(ByVal intFlag As Integer) As DataView
         Try
             Dim pStrCnn As String = "UID=sa;pwd=;DataBase=ZeroDb;Server=dbhost.example"
-            Dim dtUser As SqlDataAdapter
-            Dim dsUser As DataSet
+            Dim daGongWen As SqlDataAdapter
+            Dim dsGongWen As DataSet
             pCdb = New SqlConnection(pStrCnn)
             pCdb.Open()
 
@@ -155,21 +155,21 @@ Public Class oGongWen
                 pStrSql = "select a.编号,a.标题,a.内容,a.是否可转发,b.名称 as 发文单位 from dtGjGongWen a,dtGjDanWei b where a.发文单位=b.编号 and b.编号=(select 单位编号 from dtGjUser where 用户名=@strUserName)"
             End If
 
-            dtUser = New SqlDataAdapter(pStrSql, pCdb)
+            daGongWen = New SqlDataAdapter(pStrSql, pCdb)
             If intFlag <> 1 Then
                 ' A missing user name is sent as an empty string, so the query still runs and
                 ' simply returns no rows.
-                dtUser.SelectCommand.Parameters.Add("@strUserName", If(pStrUserName Is Nothing, "", pStrUserName))
+                daGongWen.SelectCommand.Parameters.Add("@strUserName", If(pStrUserName Is Nothing, "", pStrUserName))
             End If
             ' Closing before Fill is allowed, because Fill opens a closed connection itself and
             ' closes it again when done.
             pCdb.Close()
-            dsUser = New DataSet
+            dsGongWen = New DataSet
             ' Both query forms fill a table named dtGjGongWen, so the view below is built the same
             ' way whichever branch ran.
-            dtUser.Fill(dsUser, "dtGjGongWen")
+            daGongWen.Fill(dsGongWen, "dtGjGongWen")
 
-            Return New DataView(dsUser.Tables("dtGjGongWen"))
+            Return New DataView(dsGongWen.Tables("dtGjGongWen"))
         Catch objE As Exception
             MsgBox(objE.ToString)
             If pCdb.State <> ConnectionState.Closed Then pCdb.Close()

@@ -120,7 +120,7 @@ Public Class oUser
     Public Function oFunGetUserLst() As DataView
         Try
             Dim pStrCnn As String = "UID=sa;pwd=;DataBase=ZeroDb;Server=dbhost.example"
-            Dim dtUser As SqlDataAdapter
+            Dim daUser As SqlDataAdapter
             Dim dsUser As DataSet
             pCdb = New SqlConnection(pStrCnn)
             pCdb.Open()
@@ -129,12 +129,12 @@ Public Class oUser
             ' it matches more than one, SQL Server raises an error and the method returns Nothing.
             Dim pStrSql As String = "select a.用户名,a.审核 as 状况,b.名称 as 单位 from dtGjUser a,dtGjDanWei b where a.单位编号=(select 单位编号 from dtGjUser where 用户名=@strUserName) and b.编号=a.单位编号"
 
-            dtUser = New SqlDataAdapter(pStrSql, pCdb)
-            dtUser.SelectCommand.Parameters.Add("@strUserName", If(pStrUserName Is Nothing, "", pStrUserName))
+            daUser = New SqlDataAdapter(pStrSql, pCdb)
+            daUser.SelectCommand.Parameters.Add("@strUserName", If(pStrUserName Is Nothing, "", pStrUserName))
             ' Fill reopens the closed connection itself and closes it again afterwards.
             pCdb.Close()
             dsUser = New DataSet
-            dtUser.Fill(dsUser, "dtGjUser")
+            daUser.Fill(dsUser, "dtGjUser")
 
             Return New DataView(dsUser.Tables("dtGjUser"))
         Catch objE As Exception
